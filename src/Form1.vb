@@ -109,7 +109,7 @@ Public Class シンクロ君サーバ
         btn終了.Left = dgv投票所.Right - btn終了.Width
         btn設定.Top = btn更新.Top
         btn設定.Left = btn更新.Right + (btn終了.Left - btn更新.Right) \ 2 - btn設定.Width \ 2
-        btn設定.BackgroundImage = System.Drawing.Image.FromFile(myWorkPlace & "\設定.bmp")
+        btn設定.BackgroundImage = System.Drawing.Image.FromFile(System.IO.Path.Combine(myWorkPlace, "設定.bmp"))
 
         '全選択の解除
         dgv投票所.CurrentCell = Nothing
@@ -525,7 +525,7 @@ SekkeiFin:
             '確定更新
             While DataReader.Read()
                 stWork += DataReader(0).ToString()
-                stWork += Environment.NewLine
+                stWork += vbCrLf
             End While
 
             ' リソースを開放
@@ -1330,7 +1330,7 @@ SekkeiFin:
                     'シンクロ君は末尾カンマ必須
                     stwork += ","
                 Next
-                stwork += Environment.NewLine
+                stwork += vbCrLf
 
                 '指定投票所名取得
                 shColmNum = DataReader(14).ToString.Length
@@ -1375,7 +1375,7 @@ SekkeiFin:
                     'シンクロ君は末尾カンマ必須
                     stMihonsoubuf += ","
                 Next
-                stMihonsoubuf += Environment.NewLine
+                stMihonsoubuf += vbCrLf
 
                 Application.DoEvents()
             End While
@@ -1408,7 +1408,7 @@ SekkeiFin:
                     'シンクロ君は末尾カンマ必須
                     stAllStr += ","
                 Next
-                stAllStr += Environment.NewLine
+                stAllStr += vbCrLf
                 Application.DoEvents()
             End While
             ' リソースを開放

@@ -49,11 +49,11 @@ Module ModuleMain
 
     Public Const consCommonPollsNum As Short = 2
 
-    Public str個人番号() As Integer
+    Public str個人番号() As String
     Public str名簿区分() As String
     Public str執行日() As String
-    Public str選挙ID() As Short
-    Public str処理ID() As Integer
+    Public str選挙ID() As String
+    Public str処理ID() As String
     Public strCsvItem(,) As String
     Public str送信日時() As String
     Public str変更日時() As String
@@ -203,13 +203,12 @@ Module ModuleMain
 
         '実行ファイルと同一ディレクトリにログファイルが存在しない場合は新規作成する
         Dim oStream As System.IO.FileStream = Nothing
-        ' The short date uses the current culture. Only "/" is removed, so yyyy/MM/dd becomes
-        ' yyyyMMdd and there is one file per day.
+        ' The short date uses the current culture. Only its "/" are removed, so yyyy/MM/dd becomes
+        ' yyyyMMdd and there is one file per day; the folder's separators stay.
         Dim shortDate As String = executDay.ToShortDateString()
 
-        logFileName = myWorkPlace & "\" & "SyncroServerLog" & shortDate & ".txt"
+        logFileName = myWorkPlace & "\" & "SyncroServerLog" & shortDate.Replace("/", "") & ".txt"
 
-        logFileName = logFileName.Replace("/", "")
 
 
         ' The new file is closed at once so logput can open it for append.
