@@ -61,8 +61,8 @@ Public Class シンクロ君サーバ
             colMax = 20
         End If
 
-        c = intPollsNum \ 10
-        r = intPollsNum Mod 10
+        c = intPollsNum \ colMax
+        r = intPollsNum Mod colMax
 
         If r > 0 Then
             c += 1
@@ -146,14 +146,15 @@ Public Class シンクロ君サーバ
                 colMax = 20
             End If
             Dim c, r As Integer
-            c = intPollsNum \ 10
-            r = intPollsNum Mod 10
+            c = intPollsNum \ colMax
+            r = intPollsNum Mod colMax
 
             If r > 0 Then
                 c += 1
             End If
             rowMax = c
-            ' カラムの追加
+            ' 前回のセルを消してからカラムの追加
+            dgv投票所.Columns.Clear()
             For c = 0 To colMax - 1
                 dgv投票所.Columns.Add("ID" & c.ToString, "Name" & c.ToString)
                 Dim cla As DataGridViewColumn = dgv投票所.Columns(c)

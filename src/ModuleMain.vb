@@ -327,6 +327,7 @@ Module ModuleMain
                 'レコードの取得
 
                 strCnt = ""
+                ZipPassword = String.Empty
                 While (reader.Read())
                     ' The DataS values of all matching rows are joined. No row or empty data falls
                     ' back to the fixed value.
