@@ -1883,7 +1883,7 @@ SekkeiFin:
                     stFileName = myWorkPlace & "\" & stFileName & ".csv"
                     System.IO.File.Move(tmpFileName, stFileName)
                     If Windows.Forms.DialogResult.Yes = MessageBox.Show(Me, "確定後に投票情報を送信した投票所があります。" & vbCrLf & "内容を確認しますか？", "シンクロ君サーバ", MessageBoxButtons.YesNo, MessageBoxIcon.Question) Then
-                        System.Diagnostics.Process.Start("Notepad", stFileName)
+                        System.Diagnostics.Process.Start("Notepad", """" & stFileName & """")
                     End If
                 Else
                     System.IO.File.Delete(tmpFileName)

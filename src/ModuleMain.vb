@@ -378,7 +378,7 @@ Module ModuleMain
                     End
                 ElseIf iVotingDCnt = 1 Then
                     '複数日を想定していないのは暫定対処
-                    strVotingDay = strDays
+                    strVotingDay = strDays.TrimEnd(","c)
                     ' Exit Try skips the parse and sort.
                     Exit Try
                 End If
