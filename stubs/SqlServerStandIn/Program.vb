@@ -11,6 +11,7 @@ Option Strict On
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Data
 Imports System.Text
 Imports Npgsql
 Imports NpgsqlTypes
@@ -61,6 +62,7 @@ Friend Class Session
     Private ReadOnly client As TcpClient
     Private ReadOnly stream As NetworkStream
     Private pg As NpgsqlConnection
+    Private pgTransaction As NpgsqlTransaction
     Private packetId As Byte
 
     Public Sub New(client As TcpClient)
@@ -79,6 +81,7 @@ Friend Class Session
                     Case &H10 : If Not Login(message) Then Exit Do
                     Case &H1 : Batch(message)
                     Case &H3 : Rpc(message)
+                    Case &HE : Transaction(message)
                     Case &H6
                         Dim t As New TokenWriter()
                         t.Done(TOKEN_DONE, &H20, 0)
@@ -215,6 +218,38 @@ Friend Class Session
             parameters.Add(New NpgsqlParameter(value.Key, NpgsqlDbType.Unknown) With {.Value = value.Value})
         Next
         Execute(CStr(values(0).Value), parameters, True)
+    End Sub
+
+    ''' <summary>
+    ''' A transaction manager request: begin (5) with SqlClient's isolation level, commit (7) or
+    ''' roll back (8); the answer names the transaction by an 8-byte descriptor.
+    ''' </summary>
+    Private Sub Transaction(message As Byte())
+        Dim r As New PacketReader(message, BitConverter.ToInt32(message, 0))
+        Dim request As Integer = r.U16()
+        Dim descriptor As Byte() = BitConverter.GetBytes(1L)
+        Dim t As New TokenWriter()
+        Try
+            Select Case request
+                Case 5
+                    Dim levels As IsolationLevel() = {IsolationLevel.ReadCommitted, IsolationLevel.ReadUncommitted, IsolationLevel.ReadCommitted,
+                        IsolationLevel.RepeatableRead, IsolationLevel.Serializable, IsolationLevel.Snapshot}
+                    pgTransaction = pg.BeginTransaction(levels(r.U8()))
+                    t.TransactionChange(8, descriptor, {})
+                Case 7, 8
+                    If request = 7 Then pgTransaction.Commit() Else pgTransaction.Rollback()
+                    pgTransaction = Nothing
+                    t.TransactionChange(CByte(request + 2), {}, descriptor)
+                Case Else
+                    Throw New NotSupportedException("The stand-in takes no transaction request " & request & ".")
+            End Select
+            t.Done(TOKEN_DONE, 0, 0)
+        Catch ex As Exception
+            t = New TokenWriter()
+            t.ErrorToken(50000, 16, ex.Message)
+            t.Done(TOKEN_DONE, DONE_ERROR, 0)
+        End Try
+        Send(t.ToArray())
     End Sub
 
     ''' <summary>
@@ -399,6 +434,11 @@ Friend Class TokenWriter
 
     Public Sub EnvChange(type As Byte, value As String)
         Token(&HE3, {type}, Text(value, False), Text("", False))
+    End Sub
+
+    ''' <summary>Begin (8), commit (9) or rollback (10) of a transaction, with its descriptor.</summary>
+    Public Sub TransactionChange(type As Byte, newValue As Byte(), oldValue As Byte())
+        Token(&HE3, {type, CByte(newValue.Length)}, newValue, {CByte(oldValue.Length)}, oldValue)
     End Sub
 
     Public Sub Collation()

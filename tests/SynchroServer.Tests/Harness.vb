@@ -68,6 +68,17 @@ Friend Module Harness
         End Get
     End Property
 
+    ''' <summary>Closes every form and ends the UI thread, so the test AppDomain can unload.</summary>
+    Public Sub Shutdown()
+        If pumpForm Is Nothing Then Return
+        OnUi(Sub()
+                 For Each open As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                     open.Dispose()
+                 Next
+                 Application.ExitThread()
+             End Sub)
+    End Sub
+
     Public Sub WaitUntil(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 30)
         Dim limit As Date = Date.UtcNow.AddSeconds(seconds)
         Do Until OnUi(condition)
@@ -95,6 +106,9 @@ Friend Module Harness
                   End Function, "a message box")
         Dim text As String = CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
         OnUi(Sub() box.DialogResult = result)
+        ' Mono leaves the closed box to its finalizer, whose Dispose can fail on that thread.
+        WaitUntil(Function() Not box.Visible, "the message box to close")
+        OnUi(Sub() box.Dispose())
         Return text
     End Function
 
@@ -180,8 +194,11 @@ Friend Module Harness
                      End Function)
     End Function
 
+    ''' <summary>Shows a new main form and waits until it has loaded and made its first-activation checks.</summary>
     Public Function ShowMain() As シンクロ君サーバ
-        Return CType(Finish(StartMain()), シンクロ君サーバ)
+        Dim main As シンクロ君サーバ = CType(Finish(StartMain()), シンクロ君サーバ)
+        WaitUntil(Function() main.tmr受信監視.Enabled AndAlso Not accessFolderCheckReq, "the main form to load and activate")
+        Return main
     End Function
 
     ''' <summary>The colour of station n's cell, found as the program numbers them.</summary>
@@ -212,3 +229,17 @@ Friend Module Harness
     End Sub
 
 End Module
+
+<CollectionDefinition("program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of ProgramFixture)
+End Class
+
+''' <summary>Ends the UI thread after the last test of the collection.</summary>
+Public Class ProgramFixture
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Shutdown()
+    End Sub
+End Class

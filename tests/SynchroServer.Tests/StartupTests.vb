@@ -110,7 +110,9 @@ Public Class StartupTests
         Finish(db)
         OnUi(Sub() dlgSet.Close())
         Finish(settings)
-        WaitUntil(Function() main.dgv投票所.RowCount = 3, "the redraw")
+        ' Back on the main window: its Activated event, which a window manager does not always repeat here.
+        OnUi(Sub() GetType(Form).GetMethod("OnActivated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(main, {EventArgs.Empty}))
+        Assert.Equal(3, OnUi(Function() main.dgv投票所.RowCount))
         Assert.Equal(10, OnUi(Function() main.dgv投票所.ColumnCount))
         Assert.Equal("25", OnUi(Function() CStr(main.dgv投票所.Item(4, 2).Value)))
     End Sub
