@@ -318,10 +318,11 @@ Public Class シンクロ君サーバ
             dtNokori = Date.Now
             iNextDayRun = dtNokori.Hour
             blEigyo = False
+            '暫定ファイル名（db確定書込みは時間外にも削除する）
+            tmpFileName = myWorkPlace & "\tmpkakutei.csv"
             If (iNextDayRun >= 20 And iNextDayRun <= 23) = True Or (iNextDayRun >= 0 And iNextDayRun <= 4) = True Then
                 blEigyo = True
                 '暫定ファイルオープン
-                tmpFileName = myWorkPlace & "\tmpkakutei.csv"
                 iReadNo = FreeFile()
                 If iReadNo > 0 Then
                     FileOpen(iReadNo, tmpFileName, OpenMode.Output)

@@ -1,12 +1,9 @@
 ''' <summary>
-''' Base of ExceptionDbSelect and ExceptionDbUpdate. Keeps the SQL and the database index that
-''' the failure came with; -1 where no index was given.
+''' Base of ExceptionDbSelect and ExceptionDbUpdate. The SQL and the database index that a failure
+''' came with are kept in Data("SQL") and Data("DatabaseIndex").
 ''' </summary>
 Public Class MessageDialogErrorException
     Inherits Exception
-
-    Public ReadOnly Sql As String
-    Public ReadOnly DatabaseIndex As Integer = -1
 
     Public Sub New(ByRef strMessage As String)
         MyBase.New(strMessage)
@@ -18,23 +15,23 @@ Public Class MessageDialogErrorException
 
     Public Sub New(ByRef strMessage As String, ByVal expError As Exception, ByRef strSQL As String)
         MyBase.New(strMessage, expError)
-        Sql = strSQL
+        Data("SQL") = strSQL
     End Sub
 
     Public Sub New(ByRef strMessage As String, ByRef intDatabaseIndex As Integer)
         MyBase.New(strMessage)
-        DatabaseIndex = intDatabaseIndex
+        Data("DatabaseIndex") = intDatabaseIndex
     End Sub
 
     Public Sub New(ByRef strMessage As String, ByVal expError As Exception, ByRef intDatabaseIndex As Integer)
         MyBase.New(strMessage, expError)
-        DatabaseIndex = intDatabaseIndex
+        Data("DatabaseIndex") = intDatabaseIndex
     End Sub
 
     Public Sub New(ByRef strMessage As String, ByVal expError As Exception, ByRef strSQL As String, ByRef intDatabaseIndex As Integer)
         MyBase.New(strMessage, expError)
-        Sql = strSQL
-        DatabaseIndex = intDatabaseIndex
+        Data("SQL") = strSQL
+        Data("DatabaseIndex") = intDatabaseIndex
     End Sub
 
 End Class

@@ -179,11 +179,13 @@ Public Class CycleTests
         Assert.Equal(Color.Green, Cell(main, 4))
         Assert.Equal(Color.Red, OnUi(Function() main.lbl共通投票所1.BackColor))
         Assert.Equal(Color.Red, OnUi(Function() main.lbl共通投票所2.BackColor))
-        Drop("0001_2", CsvLine(501, 1, "B01", "0001"))
+        Drop("0001_2", CsvLine(501, 1, "A01", "0001"))
         Tick(main)
         Assert.Equal(Color.Empty, Cell(main, 1))
         Assert.Equal(Color.Red, Cell(main, 2))
         Assert.Equal(Color.Green, Cell(main, 4))
+        Assert.NotEqual(Color.Red, OnUi(Function() main.lbl共通投票所1.BackColor))
+        Assert.Equal(Color.Red, OnUi(Function() main.lbl共通投票所2.BackColor))
     End Sub
 
 End Class
