@@ -25,7 +25,7 @@ Public Class DialogTests
                  dialog.txtPassword.Text = "standin"
                  dialog.btn登録.PerformClick()
              End Sub)
-        Dim main As シンクロ君サーバ = CType(Finish(started), シンクロ君サーバ)
+        Dim main As シンクロ君サーバ = Ready(started)
         Assert.Equal(1, OnUi(Function() main.dgv投票所.RowCount))
         Assert.Equal("standin", ReadConfig("Password"))
         Assert.Contains("Password = standin", File.ReadAllText(Path.Combine(Folder, ConfigFile)))
@@ -101,7 +101,7 @@ Public Class DialogTests
                  dialog.txtErrJdgNum.Text = "4"
              End Sub)
         Finish(Begin(Sub() dialog.btn登録.PerformClick()))
-        Dim main As シンクロ君サーバ = CType(Finish(started), シンクロ君サーバ)
+        Dim main As シンクロ君サーバ = Ready(started)
         Assert.Equal(WatchFolder, strWatchFolder)
         Assert.Equal(4, intErrJdgNum)
         Assert.Equal(2 * 60 * 1000, OnUi(Function() main.tmr受信監視.Interval))
@@ -167,7 +167,8 @@ Public Class DialogTests
                  dialog.txtWatchFolder.Text = WatchFolder
                  dialog.btn登録.PerformClick()
              End Sub)
-        Finish(started)
+        WaitUntil(Function() Not dialog.Visible, "the settings to close")
+        Ready(started)
         Assert.Equal(WatchFolder, strWatchFolder)
     End Sub
 

@@ -177,15 +177,18 @@ Friend Module Harness
     End Sub
 
     ''' <summary>
-    ''' Closes the forms of an earlier test, clears what the program keeps between runs of a cycle,
-    ''' and shows a new main form as the program does at start, without waiting for it.
+    ''' Closes the forms of an earlier test and drops its dialogs, clears what the program keeps
+    ''' between runs, and shows a new main form as the program does at start, without waiting for it.
     ''' </summary>
     Public Function StartMain() As IAsyncResult
         Return Begin(Function()
                          For Each open As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot pumpForm).ToList()
                              open.Dispose()
                          Next
+                         SynchroServer.My.MyProject.Forms.DlgSet = Nothing
+                         SynchroServer.My.MyProject.Forms.DlgDBSet = Nothing
                          intPollsNum = 0
+                         accessFolderCheckReq = False
                          bSystemEndFlg = False
                          bl受信監視処理中 = False
                          Dim main As シンクロ君サーバ = SynchroServer.My.MyProject.Forms.シンクロ君サーバ
@@ -194,11 +197,25 @@ Friend Module Harness
                      End Function)
     End Function
 
-    ''' <summary>Shows a new main form and waits until it has loaded and made its first-activation checks.</summary>
-    Public Function ShowMain() As シンクロ君サーバ
-        Dim main As シンクロ君サーバ = CType(Finish(StartMain()), シンクロ君サーバ)
-        WaitUntil(Function() main.tmr受信監視.Enabled AndAlso Not accessFolderCheckReq, "the main form to load and activate")
+    ''' <summary>
+    ''' Waits until the main form that StartMain showed has loaded and made its first-activation
+    ''' checks, raising its Activated event where the window manager has not, so that no check of
+    ''' this test runs into the next one.
+    ''' </summary>
+    Public Function Ready(started As IAsyncResult) As シンクロ君サーバ
+        Dim main As シンクロ君サーバ = CType(Finish(started), シンクロ君サーバ)
+        WaitUntil(Function() main.tmr受信監視.Enabled, "the main form to load")
+        Try
+            WaitUntil(Function() Not accessFolderCheckReq, "the window manager to activate the main form", 5)
+        Catch ex As TimeoutException
+            OnUi(Sub() GetType(Form).GetMethod("OnActivated", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {EventArgs.Empty}))
+        End Try
+        OnUi(Sub() Application.DoEvents())
         Return main
+    End Function
+
+    Public Function ShowMain() As シンクロ君サーバ
+        Return Ready(StartMain())
     End Function
 
     ''' <summary>The colour of station n's cell, found as the program numbers them.</summary>

@@ -91,7 +91,7 @@ Public Class StartupTests
                  dialog.txtPassword.Text = "standin"
                  dialog.btn登録.PerformClick()
              End Sub)
-        Dim main As シンクロ君サーバ = CType(Finish(started), シンクロ君サーバ)
+        Dim main As シンクロ君サーバ = Ready(started)
         Assert.Equal(1, OnUi(Function() main.dgv投票所.RowCount))
         Assert.Equal("standin", ReadConfig("Password"))
     End Sub
