@@ -5,8 +5,7 @@ Imports SynchroServer
 
 ''' <summary>
 ''' What the tests share: one UI thread for the program's forms, the exe config and log beside the
-''' program, the tables behind the SQL Server stand-in (stubs/standin.sh start), and the clock that
-''' libfaketime reads from FAKETIME_TIMESTAMP_FILE.
+''' program, the tables behind the SQL Server stand-in (stubs/standin.sh start), and the clock.
 ''' </summary>
 Friend Module Harness
 
@@ -68,7 +67,7 @@ Friend Module Harness
         End Get
     End Property
 
-    ''' <summary>Closes every form and ends the UI thread, so the test AppDomain can unload.</summary>
+    ''' <summary>Closes every form and ends the UI thread, so that the runner can end.</summary>
     Public Sub Shutdown()
         If pumpForm Is Nothing Then Return
         OnUi(Sub()
