@@ -13,7 +13,7 @@ cp "$bin/SynchroServer.Tests.dll.config" "$bin/xunit.console.exe.config"
 trap '"$top/stubs/standin.sh" stop' EXIT
 dotnet build -nologo -v q -o "$bin/notepad" "$top/stubs/Notepad/Notepad.vbproj" >/dev/null || exit 1
 PATH="$bin/notepad:$PATH" xvfb-run -a -s "-screen 0 1280x1024x24" env LANG=ja_JP.UTF-8 LC_ALL=ja_JP.UTF-8 MONO_IOMAP=all TZ=UTC \
-  bash -c 'openbox >/dev/null 2>&1 & sleep 1; exec "$@"' - mono "$bin/xunit.console.exe" "$bin/SynchroServer.Tests.dll" -noappdomain -parallel none "$@" | tee "$bin/xunit.out"
+  bash -c 'openbox >/dev/null 2>&1 & sleep 1; exec "$@"' - timeout -k 10 1800 mono "$bin/xunit.console.exe" "$bin/SynchroServer.Tests.dll" -noappdomain -parallel none "$@" | tee "$bin/xunit.out"
 status=${PIPESTATUS[0]}
 summary=$(grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*' "$bin/xunit.out" | tail -n 1)
 read -r total errors failed skipped < <(echo "$summary" | tr -dc '0-9 ' | tr -s ' ')

@@ -42,7 +42,12 @@ Public Class CycleTests
 
     ''' <summary>Runs one cycle as the given control starts it and waits until the screen says it ended.</summary>
     Private Shared Sub Cycle(main As シンクロ君サーバ, start As Action)
-        OnUi(Sub() main.ToolStripStatusLabel.Text = "")
+        ' The cycle's thread changes controls itself; libgdiplus is not safe while the window paints.
+        Threading.Thread.Sleep(300)
+        OnUi(Sub()
+                 main.ToolStripStatusLabel.Text = ""
+                 main.Refresh()
+             End Sub)
         OnUi(start)
         WaitUntil(Function() main.ToolStripStatusLabel.Text = "画面更新終了" AndAlso main.btn更新.Enabled AndAlso Not bl受信監視処理中, "the end of the cycle")
     End Sub
@@ -125,6 +130,7 @@ Public Class CycleTests
         Assert.False(File.Exists(Path.Combine(Folder, "tmpkakutei.csv")))
 
         Drop("0002_1", CsvLine(302, 1, "B01", "0002"))
+        OnUi(Sub() main.Refresh())
         OnUi(Sub() main.btn更新.PerformClick())
         Assert.StartsWith("確定後に投票情報を送信した投票所があります。", Answer(DialogResult.Yes))
         WaitUntil(Function() main.btn更新.Enabled AndAlso Not bl受信監視処理中, "the end of the cycle")

@@ -10,13 +10,12 @@ Imports SynchroServer
 Friend Module Harness
 
     Public Const ConnectionString As String = "Data Source = 127.0.0.1;Initial Catalog = SynchroServer;User ID = sa;Password = standin"
-    Public ReadOnly Folder As String = SynchroServer.My.MyProject.Application.Info.DirectoryPath
+    Public ReadOnly Folder As String = OnUi(Function() SynchroServer.My.MyProject.Application.Info.DirectoryPath)
     Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "synchroserver-tests")
     Public ReadOnly WatchFolder As String = Path.Combine(Work, "watch")
     Public ReadOnly SendFolder As String = Path.Combine(Work, "send")
     Private ReadOnly ConfigTemplate As String = File.ReadAllText(Path.Combine(Folder, ConfigFile))
     Private ReadOnly AppDomainConfig As String = File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
-    Private pumpForm As Form
 
     ''' <summary>Runs on the UI thread and waits; an exception there is thrown here.</summary>
     Public Sub OnUi(action As Action)
@@ -32,11 +31,11 @@ Friend Module Harness
 
     ''' <summary>Starts on the UI thread without waiting, for a call that opens a modal dialog.</summary>
     Public Function Begin(Of T)(action As Func(Of T)) As IAsyncResult
-        Return Pump.BeginInvoke(action)
+        Return UiThread.Pump.BeginInvoke(action)
     End Function
 
     Public Function Begin(action As Action) As IAsyncResult
-        Return Pump.BeginInvoke(action)
+        Return UiThread.Pump.BeginInvoke(action)
     End Function
 
     ''' <summary>Waits for a call that Begin started; names the open forms if it does not end.</summary>
@@ -45,35 +44,14 @@ Friend Module Harness
             Throw New TimeoutException("The UI thread is still busy with: " & String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(
                 Function(f) f.GetType().Name & " " & CStr(f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(f)))))
         End If
-        Return Pump.EndInvoke(call_)
+        Return UiThread.Pump.EndInvoke(call_)
     End Function
-
-    Private ReadOnly Property Pump As Form
-        Get
-            If pumpForm Is Nothing Then
-                Dim ready As New ManualResetEvent(False)
-                Dim thread As New Thread(Sub()
-                                             pumpForm = New Form()
-                                             pumpForm.Handle.ToInt64()
-                                             ready.Set()
-                                             Application.Run()
-                                         End Sub)
-                thread.SetApartmentState(ApartmentState.STA)
-                thread.IsBackground = True
-                thread.Start()
-                ready.WaitOne()
-            End If
-            Return pumpForm
-        End Get
-    End Property
 
     ''' <summary>Closes every form and ends the UI thread, so that the runner can end.</summary>
     Public Sub Shutdown()
-        If pumpForm Is Nothing Then Return
         OnUi(Sub()
-                 For Each open As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                     open.Dispose()
-                 Next
+                 DropForms()
+                 UiThread.Pump.Dispose()
                  Application.ExitThread()
              End Sub)
     End Sub
@@ -176,16 +154,26 @@ Friend Module Harness
     End Sub
 
     ''' <summary>
+    ''' Disposes the program's forms, open or hidden: Mono's finalizer thread fails on a form left to
+    ''' it, and the runner then cannot end.
+    ''' </summary>
+    Private Sub DropForms()
+        For Each open As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot UiThread.Pump).ToList()
+            open.Dispose()
+        Next
+        SynchroServer.My.MyProject.Forms.DlgSet = Nothing
+        SynchroServer.My.MyProject.Forms.DlgDBSet = Nothing
+        SynchroServer.My.MyProject.Forms.シンクロ君サーバ = Nothing
+        If SynchroServer.My.MyProject.Application.SplashScreen IsNot Nothing Then SynchroServer.My.MyProject.Application.SplashScreen.Dispose()
+    End Sub
+
+    ''' <summary>
     ''' Closes the forms of an earlier test and drops its dialogs, clears what the program keeps
     ''' between runs, and shows a new main form as the program does at start, without waiting for it.
     ''' </summary>
     Public Function StartMain() As IAsyncResult
         Return Begin(Function()
-                         For Each open As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f IsNot pumpForm).ToList()
-                             open.Dispose()
-                         Next
-                         SynchroServer.My.MyProject.Forms.DlgSet = Nothing
-                         SynchroServer.My.MyProject.Forms.DlgDBSet = Nothing
+                         DropForms()
                          intPollsNum = 0
                          accessFolderCheckReq = False
                          bSystemEndFlg = False
@@ -230,17 +218,17 @@ Friend Module Harness
     End Function
 
     ''' <summary>
-    ''' Puts the program's clock at the given hour of its day by moving this process to the fixed
-    ''' time zone where it is that hour now.
+    ''' Puts the program's clock at the given hour of its day by giving this process a fixed local
+    ''' time zone where it is that hour now. The zone is set in TimeZoneInfo's cache, not through
+    ''' TZ: setenv while other threads read the environment can crash the process.
     ''' </summary>
     Public Sub SetHour(hour As Integer)
         Dim offset As Integer = (hour - Date.UtcNow.Hour + 36) Mod 24 - 12
-        Environment.SetEnvironmentVariable("TZ", "Etc/GMT" & If(offset > 0, "-", "+") & Math.Abs(offset))
-        TimeZoneInfo.ClearCachedData()
+        Dim cache As Object = GetType(TimeZoneInfo).GetField("s_cachedData", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        cache.GetType().GetField("_localTimeZone", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(cache, TimeZoneInfo.CreateCustomTimeZone("test", TimeSpan.FromHours(offset), "test", "test"))
     End Sub
 
     Public Sub ResetClock()
-        Environment.SetEnvironmentVariable("TZ", "UTC")
         TimeZoneInfo.ClearCachedData()
     End Sub
 
@@ -258,4 +246,30 @@ Public Class ProgramFixture
     Public Sub Dispose() Implements IDisposable.Dispose
         Shutdown()
     End Sub
+End Class
+
+''' <summary>
+''' The thread on which the tests make and drive every form, the program's included; it is a
+''' class of its own so that Harness can start it while Harness itself is being set up.
+''' </summary>
+Friend NotInheritable Class UiThread
+
+    Public Shared ReadOnly Pump As Form = Start()
+
+    Private Shared Function Start() As Form
+        Dim created As Form = Nothing
+        Dim ready As New ManualResetEvent(False)
+        Dim thread As New Thread(Sub()
+                                     created = New Form()
+                                     created.Handle.ToInt64()
+                                     ready.Set()
+                                     Application.Run()
+                                 End Sub)
+        thread.SetApartmentState(ApartmentState.STA)
+        thread.IsBackground = True
+        thread.Start()
+        ready.WaitOne()
+        Return created
+    End Function
+
 End Class
