@@ -91,8 +91,8 @@ Public Class DlgSet
         ' The globals change here, before the access checks below, so a No answer there returns
         ' with them already updated.
         strWatchFolder = txtWatchFolder.Text
-        ' This only changes the configuration in memory; the only config.Save calls in this method
-        ' are on the Yes branches below.
+        ' This changes the configuration in memory; it is saved on the Yes branches below or when the
+        ' dialog closes with OK.
         config.AppSettings.Settings("WatchFolder").Value = strWatchFolder
 
         '送信フォルダ確認
@@ -173,6 +173,7 @@ Public Class DlgSet
             End If
         End If
 
+        config.Save()
         Me.DialogResult = DialogResult.OK
         Me.Close()
     End Sub

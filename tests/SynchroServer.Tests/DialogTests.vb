@@ -105,6 +105,7 @@ Public Class DialogTests
         Assert.Equal(WatchFolder, strWatchFolder)
         Assert.Equal(4, intErrJdgNum)
         Assert.Equal(2 * 60 * 1000, OnUi(Function() main.tmr受信監視.Interval))
+        Assert.Equal({WatchFolder, "2", "4"}, {ReadConfig("WatchFolder"), ReadConfig("WatchIntervalVal"), ReadConfig("ErrJdgNum")})
     End Sub
 
     <Fact>

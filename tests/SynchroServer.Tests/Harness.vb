@@ -14,7 +14,6 @@ Friend Module Harness
     Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "synchroserver-tests")
     Public ReadOnly WatchFolder As String = Path.Combine(Work, "watch")
     Public ReadOnly SendFolder As String = Path.Combine(Work, "send")
-    Private ReadOnly ConfigTemplate As String = File.ReadAllText(Path.Combine(Folder, ConfigFile))
     Private ReadOnly AppDomainConfig As String = File.ReadAllText(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
 
     ''' <summary>Runs on the UI thread and waits; an exception there is thrown here.</summary>
@@ -89,10 +88,13 @@ Friend Module Harness
         Return text
     End Function
 
-    ''' <summary>Writes the exe config beside the program from the built one, with the given appSettings.</summary>
+    ''' <summary>
+    ''' Writes the exe config beside the program from src/App.config as this run's AppDomain config
+    ''' holds it (not from the file beside the program, which the program saves to), with the given appSettings.
+    ''' </summary>
     Public Sub WriteConfig(ParamArray settings As String())
         Dim config As New Xml.XmlDocument()
-        config.LoadXml(ConfigTemplate)
+        config.LoadXml(AppDomainConfig)
         Dim values As New Dictionary(Of String, String) From {{"WatchFolder", WatchFolder}, {"TXFolder", SendFolder}}
         For Each setting As String In settings
             values(setting.Split("="c)(0)) = setting.Substring(setting.IndexOf("="c) + 1)
