@@ -442,6 +442,7 @@ SekkeiFin:
             Application.DoEvents()
         Next shIndex
         dgv投票所.ClearSelection()
+        dgv投票所.Invoke(New MethodInvoker(AddressOf dgv投票所.Invalidate))
 
         '共通投票所監視
         If polls監視回数B(1) >= intErrJdgNum Then
@@ -2083,6 +2084,7 @@ SekkeiFin:
             End If
 
         Next shIndex
+        dgv投票所.Invalidate()
 
     End Sub
     Private Sub btnDB更新_Click(sender As Object, e As EventArgs) Handles btnDB更新.Click
