@@ -14,6 +14,7 @@ Friend Module TSql
             part = Regex.Replace(part, "\[([^\]]*)\]", Function(m) """" & FoldName(m.Groups(1).Value) & """")
             part = Regex.Replace(part, "GETDATE\(\)", "LOCALTIMESTAMP", RegexOptions.IgnoreCase)
             part = Regex.Replace(part, "CONVERT\(\s*date\s*,\s*([^()]+?)\s*\)", "CAST($1 AS date)", RegexOptions.IgnoreCase)
+            part = Regex.Replace(part, "CONVERT\(\s*datetime\s*,\s*CONVERT\(\s*nvarchar\s*,\s*([^()]+?)\s*,\s*111\s*\)\s*,\s*111\s*\)", "CAST(CAST($1 AS date) AS timestamp)", RegexOptions.IgnoreCase)
             parts(i) = part
         Next
         sql = String.Join("'", parts)

@@ -104,6 +104,7 @@ Public Class DatabaseTests
         Assert.Equal("NULL", db.GetSqlDayValue(Date.MinValue))
         Assert.Equal("'0001/01/01'", db.GetSqlDayValue(Date.MinValue, False))
         Assert.Equal("(CONVERT(datetime,CONVERT(nvarchar,GETDATE(),111),111))", db.GetServerDateSql())
+        Assert.Equal(Date.Today, db.GetDataTable("SELECT " & db.GetServerDateSql()).Rows(0)(0))
         Assert.Equal("(GETDATE())", db.GetServerNowSql())
         Assert.Equal("(Upper(氏名))", db.GetUpperSql("氏名"))
         Assert.Equal("[ODBC;DRIVER=SQL Server;SERVER=127.0.0.1;DATABASE=SynchroServer;UID=sa;PWD=standin;].投票情報", db.ConcatDatabaseName("投票情報"))
