@@ -317,7 +317,7 @@ Friend Class DatabaseOperateSql
             If Me.Connetion.State <> ConnectionState.Closed Then Me.Connetion.Close()
             Me.Connetion.Open()
         Catch e As Exception
-
+            Throw New ExceptionDbSelect(e.Message & ERROR_FOOTER, e, Me.mIndex) '记录异常
         End Try
     End Sub
     Private Sub OpenConnection_I(Optional isMdb As Boolean = False) Implements IDatabaseOperate.OpenConnection

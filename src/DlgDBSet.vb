@@ -129,7 +129,7 @@ Public Class DlgDBSet
                     ConnectString = "Data Source = " & ServerName & "," & PortNo
                 End If
 
-                ConnectString = ConnectString & ";Initial Catalog = " & DBName & ";User ID = " & UserID & ";Password = " & Password
+                ConnectString = ConnectString & ";Initial Catalog = " & DBName & If(LoginMethod = 0, ";Integrated Security = True", ";User ID = " & UserID & ";Password = " & Password)
 
                 config.ConnectionStrings.ConnectionStrings("ConnectSql").ConnectionString = ConnectString
                 config.Save()
@@ -154,7 +154,7 @@ Public Class DlgDBSet
                 ConnectString = "Data Source = " & ServerName & "," & PortNo
             End If
 
-            ConnectString = ConnectString & ";Initial Catalog = " & DBName & ";User ID = " & UserID & ";Password = " & Password
+            ConnectString = ConnectString & ";Initial Catalog = " & DBName & If(LoginMethod = 0, ";Integrated Security = True", ";User ID = " & UserID & ";Password = " & Password)
 
             config.ConnectionStrings.ConnectionStrings("ConnectSql").ConnectionString = ConnectString
             config.Save()

@@ -297,16 +297,18 @@ Public Class シンクロ君サーバ
         dtNokori = Nothing
         iRecN = 0
         blEigyo = False
-        If bl受信監視処理中 Then
-            Exit Sub
-        End If
+        SyncLock Me
+            If bl受信監視処理中 Then
+                Exit Sub
+            End If
 
-        ToolStripStatusLabel.Text = "画面更新中です。"
+            '２重起動禁止フラグON
+            bl受信監視処理中 = True
+        End SyncLock
+
+        Me.Invoke(New MethodInvoker(Sub() ToolStripStatusLabel.Text = "画面更新中です。"))
 
         logput("Thread受信監視：開始")
-
-        '２重起動禁止フラグON
-        bl受信監視処理中 = True
 
         Dim stArryWatchFile As String() = New String() {}
         stArryWatchFile = System.IO.Directory.GetFiles(strWatchFolder, "*.zip", System.IO.SearchOption.TopDirectoryOnly)
@@ -413,50 +415,53 @@ Public Class シンクロ君サーバ
         bl更新あり = 送信投票情報作成()
 
 SekkeiFin:
-        '全選択の解除
-        dgv投票所.CurrentCell = Nothing
+        '画面の更新はＵＩスレッドで行う
+        Me.Invoke(New MethodInvoker(Sub()
+            '全選択の解除
+            dgv投票所.CurrentCell = Nothing
 
-        '本日、確定済みだったらセルをGreen
-        paint確定投票所()
+            '本日、確定済みだったらセルをGreen
+            paint確定投票所()
 
-        For shIndex = 1 To intPollsNum
-            ' 列・行数を定義
-            shRowNo = shIndex \ colMax
-            shClumnNo = shIndex Mod colMax
-            If shClumnNo = 0 Then
-                shRowNo = shRowNo - 1
-            End If
-
-            iReadNo = shIndex - (shRowNo * colMax) - 1
-
-            If polls監視回数A(shIndex) >= intErrJdgNum Then
-                polls監視回数A(shIndex) -= 1
-                If dgv投票所.Item(iReadNo, shRowNo).Style.BackColor <> Color.Green Then
-                    dgv投票所.Item(iReadNo, shRowNo).Style.BackColor = Color.Red
+            For shIndex = 1 To intPollsNum
+                ' 列・行数を定義
+                shRowNo = shIndex \ colMax
+                shClumnNo = shIndex Mod colMax
+                If shClumnNo = 0 Then
+                    shRowNo = shRowNo - 1
                 End If
-            ElseIf polls監視回数A(shIndex) = 0 Then
-                If dgv投票所.Item(iReadNo, shRowNo).Style.BackColor <> Color.Green Then
-                    dgv投票所.Item(iReadNo, shRowNo).Style.BackColor = Color.Empty
-                End If
-            End If
-            Application.DoEvents()
-        Next shIndex
-        dgv投票所.ClearSelection()
-        dgv投票所.Invoke(New MethodInvoker(AddressOf dgv投票所.Invalidate))
 
-        '共通投票所監視
-        If polls監視回数B(1) >= intErrJdgNum Then
-            polls監視回数B(1) -= 1
-            lbl共通投票所1.BackColor = Color.Red
-        ElseIf polls監視回数B(1) = 0 Then
-            lbl共通投票所1.BackColor = Color.Empty
-        End If
-        If polls監視回数B(2) >= intErrJdgNum Then
-            polls監視回数B(2) -= 1
-            lbl共通投票所2.BackColor = Color.Red
-        ElseIf polls監視回数B(2) = 0 Then
-            lbl共通投票所2.BackColor = Color.Empty
-        End If
+                iReadNo = shIndex - (shRowNo * colMax) - 1
+
+                If polls監視回数A(shIndex) >= intErrJdgNum Then
+                    polls監視回数A(shIndex) -= 1
+                    If dgv投票所.Item(iReadNo, shRowNo).Style.BackColor <> Color.Green Then
+                        dgv投票所.Item(iReadNo, shRowNo).Style.BackColor = Color.Red
+                    End If
+                ElseIf polls監視回数A(shIndex) = 0 Then
+                    If dgv投票所.Item(iReadNo, shRowNo).Style.BackColor <> Color.Green Then
+                        dgv投票所.Item(iReadNo, shRowNo).Style.BackColor = Color.Empty
+                    End If
+                End If
+                Application.DoEvents()
+            Next shIndex
+            dgv投票所.ClearSelection()
+            dgv投票所.Invalidate()
+
+            '共通投票所監視
+            If polls監視回数B(1) >= intErrJdgNum Then
+                polls監視回数B(1) -= 1
+                lbl共通投票所1.BackColor = Color.Red
+            ElseIf polls監視回数B(1) = 0 Then
+                lbl共通投票所1.BackColor = Color.Empty
+            End If
+            If polls監視回数B(2) >= intErrJdgNum Then
+                polls監視回数B(2) -= 1
+                lbl共通投票所2.BackColor = Color.Red
+            ElseIf polls監視回数B(2) = 0 Then
+                lbl共通投票所2.BackColor = Color.Empty
+            End If
+        End Sub))
 
         bl受信監視処理中 = False
 
@@ -592,9 +597,11 @@ SekkeiFin:
                 zipData.ExtractExistingFile = ExtractExistingFileAction.OverwriteSilently
                 zipData.Password = ZipPassword
                 zipData.FlattenFoldersOnExtract = True
-                'Zipファイル内のファイルをカレントフォルダに解凍する
+                'Zipファイル内のＣＳＶファイルだけをカレントフォルダに解凍する（プログラムのファイルを上書きしない）
                 For Each ent As ZipEntry In zipData
-                    ent.Extract(stDirctryPath)
+                    If ent.FileName.ToLower.EndsWith(".csv") Then
+                        ent.Extract(stDirctryPath)
+                    End If
                 Next
             End Using
             Zip解凍 = True
@@ -1440,8 +1447,10 @@ SekkeiFin:
             If 送信投票情報作成 Then
                 'Zip圧縮
                 送信投票情報作成 = 送信ZIPファイル作成()
-                '発表送信日時書込み
-                送信投票情報作成 = db発表送信日時書込()
+                If 送信投票情報作成 Then
+                    '発表送信日時書込み
+                    送信投票情報作成 = db発表送信日時書込()
+                End If
                 Cursor.Current = Cursors.Default
                 Exit Function
             Else
@@ -1486,7 +1495,7 @@ SekkeiFin:
                 '★★改行と連結の為 削除
                 stArrayWork = stArrySection(shIndex).Split(","c)
                 shIrec = shIrec + 1
-                ReDim Preserve stFieldCode(58, shIrec)
+                ReDim Preserve stFieldCode(57, shIrec)
                 For i = 0 To 57
                     stFieldCode(i, shIndex) = stArrayWork(i)
                 Next i
@@ -1884,7 +1893,7 @@ SekkeiFin:
                     stFileName = stFileName.Replace("/", "").Replace(" ", "").Replace(":", "")
                     stFileName = myWorkPlace & "\" & stFileName & ".csv"
                     System.IO.File.Move(tmpFileName, stFileName)
-                    If Windows.Forms.DialogResult.Yes = MessageBox.Show(Me, "確定後に投票情報を送信した投票所があります。" & vbCrLf & "内容を確認しますか？", "シンクロ君サーバ", MessageBoxButtons.YesNo, MessageBoxIcon.Question) Then
+                    If Windows.Forms.DialogResult.Yes = Me.Invoke(New Func(Of DialogResult)(Function() MessageBox.Show(Me, "確定後に投票情報を送信した投票所があります。" & vbCrLf & "内容を確認しますか？", "シンクロ君サーバ", MessageBoxButtons.YesNo, MessageBoxIcon.Question))) Then
                         System.Diagnostics.Process.Start("Notepad", """" & stFileName & """")
                     End If
                 Else

@@ -42,8 +42,6 @@ Public Class CycleTests
 
     ''' <summary>Runs one cycle as the given control starts it and waits until the screen says it ended.</summary>
     Private Shared Sub Cycle(main As シンクロ君サーバ, start As Action)
-        ' The cycle's thread changes controls itself; libgdiplus is not safe while the window paints.
-        Threading.Thread.Sleep(300)
         OnUi(Sub()
                  main.ToolStripStatusLabel.Text = ""
                  main.Refresh()
@@ -94,6 +92,14 @@ Public Class CycleTests
             " (204, '1', '2026/12/20', 1, 1, 1, '2026/12/16', 'A01', '2026/12/16 09:00', '2026/12/16 08:00', NULL, '00050004')," &
             " (205, '1', '2026/12/20', 1, 1, 1, '2026/12/16', 'B01', '2026/12/16 09:00', NULL, '2026/12/16 10:00', '00050005')")
         Dim main As シンクロ君サーバ = ShowMain()
+        ' A send folder that cannot be reached leaves the rows unsent, to go with the next cycle.
+        Directory.Delete(SendFolder)
+        Refresh(main)
+        Assert.Equal("3", Value("SELECT COUNT(*) FROM 投票情報 WHERE 送信日時 IS NULL"))
+        For Each left As String In Directory.GetFiles(Folder, "000?20261220*")
+            File.Delete(left)
+        Next
+        Directory.CreateDirectory(SendFolder)
         Refresh(main)
         Dim zips As String() = Directory.GetFiles(SendFolder, "*.zip").Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray()
         Assert.Equal(2, zips.Length)
@@ -177,6 +183,11 @@ Public Class CycleTests
         Sql("INSERT INTO 汎用マスタ (ID, CodeS, DataI) VALUES ('SHR00', '0004', 1)")
         WriteConfig("ErrJdgNum=2")
         Dim main As シンクロ君サーバ = ShowMain()
+        Dim offUiThread As Boolean = False
+        OnUi(Sub()
+                 AddHandler main.ToolStripStatusLabel.TextChanged, Sub() offUiThread = offUiThread OrElse main.InvokeRequired
+                 AddHandler main.lbl共通投票所1.BackColorChanged, Sub() offUiThread = offUiThread OrElse main.InvokeRequired
+             End Sub)
         Tick(main)
         Assert.Equal(Color.Empty, Cell(main, 1))
         Tick(main)
@@ -192,6 +203,7 @@ Public Class CycleTests
         Assert.Equal(Color.Green, Cell(main, 4))
         Assert.NotEqual(Color.Red, OnUi(Function() main.lbl共通投票所1.BackColor))
         Assert.Equal(Color.Red, OnUi(Function() main.lbl共通投票所2.BackColor))
+        Assert.False(offUiThread)
     End Sub
 
 End Class

@@ -40,6 +40,10 @@ Public Class DatabaseTests
         db.Dispose()
         Assert.Equal(DatabaseKind.None, db.Kind)
         Assert.False(db.IsCreated())
+
+        db.CreatConnectionSpecifiedSettings(DatabaseKind.SqlServer, server, -1, "SynchroServer", False, "sa", "wrong")
+        Assert.Throws(Of ExceptionDbSelect)(Sub() db.OpenConnection())
+        Assert.False(db.IsOpened())
     End Sub
 
     <Fact>

@@ -30,6 +30,17 @@ Public Class DialogTests
         Assert.Equal("standin", ReadConfig("Password"))
         Assert.Contains("Password = standin", File.ReadAllText(Path.Combine(Folder, ConfigFile)))
         Assert.Equal("zip-pw", ZipPassword)
+
+        ' Windows authentication saves a connection string with integrated security and no SQL login.
+        Dim shown As IAsyncResult = Begin(Function() Forms().DlgDBSet.ShowDialog())
+        dialog = OpenForm(Of DlgDBSet)()
+        OnUi(Sub()
+                 dialog.radioWindows.Checked = True
+                 dialog.btn登録.PerformClick()
+             End Sub)
+        Assert.Equal(DialogResult.OK, Finish(shown))
+        Assert.Equal("0", ReadConfig("LogIn"))
+        Assert.Contains("Initial Catalog = SynchroServer;Integrated Security = True""", File.ReadAllText(Path.Combine(Folder, ConfigFile)))
     End Sub
 
     <Fact>
