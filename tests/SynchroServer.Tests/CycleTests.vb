@@ -42,10 +42,7 @@ Public Class CycleTests
 
     ''' <summary>Runs one cycle as the given control starts it and waits until the screen says it ended.</summary>
     Private Shared Sub Cycle(main As シンクロ君サーバ, start As Action)
-        OnUi(Sub()
-                 main.ToolStripStatusLabel.Text = ""
-                 main.Refresh()
-             End Sub)
+        OnUi(Sub() main.ToolStripStatusLabel.Text = "")
         OnUi(start)
         WaitUntil(Function() main.ToolStripStatusLabel.Text = "画面更新終了" AndAlso main.btn更新.Enabled AndAlso Not bl受信監視処理中, "the end of the cycle")
     End Sub
