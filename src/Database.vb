@@ -148,7 +148,7 @@ Public Class Database
 	Public Sub CloseConnection(ByRef enmKind As DatabaseKind, Optional ByVal isMdb As Boolean = False)
 		Dim ex As MessageDialogErrorException = Nothing
 		Try
-			Select Case mKind
+			Select Case enmKind
 				Case DatabaseKind.SqlServer
 					mSql.CloseConnection(False)
 			End Select
@@ -416,7 +416,7 @@ Public Class Database
         Select Case enmKind
             Case DatabaseKind.SqlServer
                 ReDim trns(0)
-                trns(0) = mSql.GetDataTransaction(IsolationLevel.Serializable)
+                trns(0) = mSql.GetDataTransaction(enmLevel)
         End Select
         Return trns
     End Function
@@ -770,8 +770,8 @@ Public Class Database
 		Try
 			conf = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
 		Catch ex As System.Exception
-			' If the exe config cannot be opened, nothing is saved and the caller is not told.
-			Return
+			' If the exe config cannot be opened, nothing is saved and the error goes to the caller.
+			Throw
 		End Try
 		Dim keyName As String = KEY_CONNECT_JET
 		If intIndex = DB_SUB Then
@@ -817,7 +817,7 @@ Public Class Database
         Try
             conf = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         Catch ex As Exception
-            Return
+            Throw
         End Try
         conf.ConnectionStrings.ConnectionStrings.Remove(keyName)
         Dim settings As New System.Configuration.ConnectionStringSettings()
@@ -846,7 +846,7 @@ Public Class Database
         Try
             conf = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         Catch ex As Exception
-            Return
+            Throw
         End Try
         conf.AppSettings.Settings.Remove(KEY_DB_KIND)
         conf.AppSettings.Settings.Add(KEY_DB_KIND, strValue)
@@ -992,7 +992,7 @@ Public Class Database
         Try
             conf = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None)
         Catch ex As Exception
-            Return
+            Throw
         End Try
         ' Remove before Add so the key appears once. The save writes only modified sections, and
         ' the refresh makes the next AppSettings read see the new value.
@@ -1060,8 +1060,8 @@ Public Class Database
                 connSchema = mSql.Connetion
         End Select
 
-        ReDim strSchemaNames(strTableNames.Length)
-        ReDim bolHasTables(strTableNames.Length)
+        ReDim strSchemaNames(strTableNames.Length - 1)
+        ReDim bolHasTables(strTableNames.Length - 1)
         For index As Integer = 0 To strTableNames.Length - 1
             strSchemaNames(index) = String.Empty
             bolHasTables(index) = False
@@ -1118,7 +1118,7 @@ Public Class Database
         ' stays open. A close error is reported only if nothing failed earlier.
         If cloesed Then
             Try
-                CloseConnection(False)
+                CloseConnection(enmKind, False)
             Catch exErr As MessageDialogErrorException
                 If ex Is Nothing Then
                     ex = exErr

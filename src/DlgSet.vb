@@ -118,8 +118,9 @@ Public Class DlgSet
             MessageBox.Show(Me, "更新間隔が数字ではありません", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         Else
-            ' Zero and negative values are rejected; only whole numbers from 1 upward get through.
-            If CInt(sCheckStr) <= (0) Then '数字として妥当かをチェック
+            ' Zero and negative values are rejected, and so are intervals whose milliseconds do not fit
+            ' an Integer; only whole numbers from 1 to 35791 get through.
+            If CInt(sCheckStr) <= (0) OrElse CInt(sCheckStr) > Integer.MaxValue \ 60000 Then '数字として妥当かをチェック
                 txtWatchInterval.Focus()
                 MessageBox.Show(Me, "更新間隔が不正です", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
@@ -199,10 +200,10 @@ Public Class DlgSet
             Cn.Open()
 
         Catch ex As Exception '失敗
-            logput("確定送信削除：接続に失敗しました。")
-            ' A failed connection closes the dialog with Ignore, the same result as a successful
-            ' delete, so the result alone does not tell the caller which happened.
-            DialogResult = DialogResult.Ignore
+            logput("確定送信削除：接続に失敗しました。" & ex.Message)
+            ' A failed connection closes the dialog with Abort, so the caller can tell it from a
+            ' successful delete, which closes it with Ignore.
+            DialogResult = DialogResult.Abort
             Cursor.Current = Cursors.Default
             Me.Close()
             Exit Sub
@@ -233,9 +234,12 @@ Public Class DlgSet
                 Cn.Close()
             End If
             Cn.Dispose()
-            logput("確定送信削除に失敗しました。")
+            If Cmd IsNot Nothing Then
+                Cmd.Dispose()
+            End If
+            logput("確定送信削除に失敗しました。" & exp.Message)
 
-            DialogResult = DialogResult.Ignore
+            DialogResult = DialogResult.Abort
             Me.Close()
         End Try
     End Sub

@@ -256,7 +256,7 @@ Public Class シンクロ君サーバ
         stWork = strTXFolder + "\Fldtest.txt"
 
         Try
-            System.IO.File.Copy(stOrg, stWork)
+            System.IO.File.Copy(stOrg, stWork, True)
             System.IO.File.Delete(stWork)
             checkTxFolder = True
         Catch ex As Exception
@@ -311,7 +311,12 @@ Public Class シンクロ君サーバ
         logput("Thread受信監視：開始")
 
         Dim stArryWatchFile As String() = New String() {}
-        stArryWatchFile = System.IO.Directory.GetFiles(strWatchFolder, "*.zip", System.IO.SearchOption.TopDirectoryOnly)
+        Try
+            stArryWatchFile = System.IO.Directory.GetFiles(strWatchFolder, "*.zip", System.IO.SearchOption.TopDirectoryOnly)
+        Catch ex As Exception
+            '監視フォルダにアクセスできない時は受信なしとし、次回の監視で取り込む
+            logput("Thread受信監視 : 監視フォルダにアクセスできません。" & ex.Message)
+        End Try
         stMessage = "Thread受信監視 : 監視フォルダの.zipファイル数 = " & (UBound(stArryWatchFile) + 1).ToString
         logput(stMessage)
 
@@ -341,8 +346,10 @@ Public Class シンクロ君サーバ
             For iRecNum = 0 To UBound(stArryWatchFile)
                 '対象ファイル編集
                 stWatchFile = stArryWatchFile(iRecNum)
-                'zipの解凍
-                Zip解凍(stWatchFile)
+                'zipの解凍（解凍できないzipは監視フォルダに残し、次回の監視で取り込む）
+                If Zip解凍(stWatchFile) = False Then
+                    Continue For
+                End If
                 stMessage = "Thread受信監視: Zip解凍ファイル = " & stWatchFile
                 logput(stMessage)
                 stCsvFile = System.IO.Path.ChangeExtension(stWatchFile, "csv")
@@ -352,6 +359,10 @@ Public Class シンクロ君サーバ
 
                 'csvファイル読込
                 iMaxRecNum = csv投票情報読込(stCsvFile)
+                If iMaxRecNum < 0 Then
+                    '読めないcsvのzipは監視フォルダに残し、次回の監視で取り込む
+                    Continue For
+                End If
                 stCsvItem = New Object(0) {}
                 stCsvItem = New Object(iMaxRecNum) {}
                 If iMaxRecNum <= 0 Then
@@ -382,14 +393,20 @@ Public Class シンクロ君サーバ
                 System.IO.File.Delete(stBackupFolder & stWatchFile)
                 'zipファイルバックアップ
                 System.IO.File.Move(stArryWatchFile(iRecNum), stBackupFolder & stWatchFile)
-                '応答コード設定
-                shTouhyoBasho = stWatchFile.Substring(0, touhyoukuCodeKeta)
-                polls監視回数A(shTouhyoBasho) = 0
+                Try
+                    '応答コード設定
+                    shTouhyoBasho = stWatchFile.Substring(0, touhyoukuCodeKeta)
+                    polls監視回数A(shTouhyoBasho) = 0
 
-                '確定状態 確定=1, 確定以外=2
-                stWork = stWatchFile.ToLower '大文字が混入した場合に対応する為
-                iDot = stWork.IndexOf(".zip")
-                shHpoNo = stWork.Substring(iDot - 1, 1)
+                    '確定状態 確定=1, 確定以外=2
+                    stWork = stWatchFile.ToLower '大文字が混入した場合に対応する為
+                    iDot = stWork.IndexOf(".zip")
+                    shHpoNo = stWork.Substring(iDot - 1, 1)
+                Catch ex As Exception
+                    'ファイル名が投票所コードと確定状態で作られていない時は、応答・確定を設定しない
+                    logput("Thread受信監視: ファイル名から投票所を取得できません。" & stWatchFile)
+                    Continue For
+                End Try
                 If blEigyo = True Then
                     If shHpoNo = 1 Then
                         iKakuteiA(shTouhyoBasho) = 1
@@ -600,7 +617,7 @@ SekkeiFin:
                 'Zipファイル内のＣＳＶファイルだけをカレントフォルダに解凍する（プログラムのファイルを上書きしない）
                 For Each ent As ZipEntry In zipData
                     If ent.FileName.ToLower.EndsWith(".csv") Then
-                        ent.Extract(stDirctryPath)
+                        ent.Extract(stDirctryPath, ExtractExistingFileAction.OverwriteSilently)
                     End If
                 Next
             End Using
@@ -622,8 +639,9 @@ SekkeiFin:
         Dim strs As String()
         Dim strTemp As String
 
+        Dim sr As System.IO.StreamReader = Nothing
         Try
-            Dim sr As New System.IO.StreamReader(pCsvFilename, System.Text.Encoding.Default)
+            sr = New System.IO.StreamReader(pCsvFilename, System.Text.Encoding.Default)
 
             'メモリの割り当て
             ReDim str個人番号(iRowCount)
@@ -684,7 +702,11 @@ SekkeiFin:
             csv投票情報読込 = iRowCount
 
         Catch ex As Exception
-            Exit Function
+            If sr IsNot Nothing Then
+                sr.Close()
+            End If
+            logput("ＣＳＶファイル読込に失敗しました。" & pCsvFilename & " " & ex.Message)
+            csv投票情報読込 = -1
         End Try
     End Function
 
@@ -1602,6 +1624,7 @@ SekkeiFin:
             Next
             送信CSVファイル作成 = True
         Catch ex As Exception
+            FileClose(shFnum)
             logput("送信CSVファイル作成に失敗しました。" & stFileCon)
             送信CSVファイル作成 = False
             Exit Function

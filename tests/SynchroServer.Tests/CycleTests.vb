@@ -75,6 +75,24 @@ Public Class CycleTests
         Assert.True(File.Exists(Path.Combine(WatchFolder, "backup", "0007_2.zip")))
         Assert.Equal(0, polls監視回数A(7))
         Assert.Equal(0, Query("SELECT * FROM 汎用マスタ WHERE ID = 'SHR00'").Rows.Count)
+
+        ' A zip that cannot be unzipped or whose CSV cannot be read stays for the next cycle; a name
+        ' that is no station code, or a watch folder that cannot be reached, does not end the program.
+        File.WriteAllText(Path.Combine(WatchFolder, "0008_2.zip"), "not a zip")
+        Drop("0009_2", "103,1,2026/12/20")
+        Drop("abcd_2", CsvLine(104, 1, "B01", "0006"))
+        Refresh(main)
+        Assert.True(File.Exists(Path.Combine(WatchFolder, "0008_2.zip")))
+        Assert.True(File.Exists(Path.Combine(WatchFolder, "0009_2.zip")))
+        Assert.True(File.Exists(Path.Combine(WatchFolder, "backup", "abcd_2.zip")))
+        ' The station's corrected zip replaces the CSV that the failed read left.
+        Drop("0009_2", CsvLine(103, 1, "B01", "0009"))
+        Refresh(main)
+        Assert.True(File.Exists(Path.Combine(WatchFolder, "backup", "0009_2.zip")))
+        Assert.Equal("1", Value("SELECT COUNT(*) FROM 投票情報 WHERE 個人番号 = 103"))
+        Directory.Delete(WatchFolder, True)
+        Refresh(main)
+        Assert.Contains("監視フォルダにアクセスできません。", Log())
     End Sub
 
     <Fact>

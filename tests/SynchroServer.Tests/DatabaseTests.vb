@@ -59,7 +59,7 @@ Public Class DatabaseTests
         Assert.Equal("4", filled.Rows(0)("c_ad"))
         db.OpenConnection()
         Dim transaction As Common.DbTransaction = db.GetDataTransaction(IsolationLevel.ReadCommitted)(0)
-        Assert.Equal(IsolationLevel.Serializable, transaction.IsolationLevel)
+        Assert.Equal(IsolationLevel.ReadCommitted, transaction.IsolationLevel)
         transaction.Rollback()
         Assert.True(db.IsTable("投票区情報"))
         Assert.False(db.IsTable("存在しない表"))
