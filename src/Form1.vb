@@ -617,7 +617,7 @@ SekkeiFin:
                 'Zipファイル内のＣＳＶファイルだけをカレントフォルダに解凍する（プログラムのファイルを上書きしない）
                 For Each ent As ZipEntry In zipData
                     If ent.FileName.ToLower.EndsWith(".csv") Then
-                        ent.Extract(stDirctryPath, ExtractExistingFileAction.OverwriteSilently)
+                        ent.Extract(stDirctryPath, zipData.ExtractExistingFile)
                     End If
                 Next
             End Using
