@@ -914,17 +914,17 @@ Public Class Database
     ''' <returns>サーバー名</returns>
     ''' <remarks></remarks>
     Public Function GetSettingServerName() As String
-        Dim Ln2 As Integer
+        Dim intBackslashPos As Integer
         Dim retStr As String = ""
         Dim s As String = GetConnectionStringSql(0).DataSource
         ' The main data source with leading backslashes and any instance name dropped:
         ' "\\host\INST" gives "host".
         s = s.TrimStart("\"c)
-        Ln2 = s.IndexOf("\")
-        If Ln2 < 0 Then
+        intBackslashPos = s.IndexOf("\")
+        If intBackslashPos < 0 Then
             retStr = s
         Else
-            retStr = s.Substring(0, Ln2)
+            retStr = s.Substring(0, intBackslashPos)
         End If
         Return retStr
     End Function
@@ -960,7 +960,7 @@ Public Class Database
     End Function
 
     Public Function Ping(pHost As String, ByRef pEx As Exception) As Boolean
-        Dim A As Boolean = False
+        Dim bolSuccess As Boolean = False
         Dim PingX As System.Net.NetworkInformation.Ping
         PingX = New System.Net.NetworkInformation.Ping
         Dim Reply As System.Net.NetworkInformation.PingReply = Nothing
@@ -970,7 +970,7 @@ Public Class Database
             ' exception in pEx.
             Reply = PingX.Send(pHost, 3000)
             If Reply.Status = System.Net.NetworkInformation.IPStatus.Success Then
-                A = True
+                bolSuccess = True
             End If
         Catch ex As Exception
             ' pEx is only ever set here and never cleared on success, so callers should pass it in
@@ -980,11 +980,11 @@ Public Class Database
 
         If IsNothing(Reply) = False Then
             If Reply.Status = System.Net.NetworkInformation.IPStatus.Success Then
-                A = True
+                bolSuccess = True
             End If
         End If
         PingX.Dispose()
-        Return A
+        Return bolSuccess
     End Function
 
     Public Sub SaveAppSettings(ByVal pKey As String, ByVal pValue As String)
@@ -1068,11 +1068,11 @@ Public Class Database
         Next
 
         Dim ex As MessageDialogErrorException = Nothing
-        Dim cloesed As Boolean = False
+        Dim opened As Boolean = False
         If connSchema.State <> ConnectionState.Open Then
             Try
                 OpenConnection(enmKind)
-                cloesed = True
+                opened = True
             Catch exErr As MessageDialogErrorException
                 ex = exErr
             End Try
@@ -1116,7 +1116,7 @@ Public Class Database
 
         ' Closes only a connection this method opened itself, so a connection the caller had open
         ' stays open. A close error is reported only if nothing failed earlier.
-        If cloesed Then
+        If opened Then
             Try
                 CloseConnection(enmKind, False)
             Catch exErr As MessageDialogErrorException

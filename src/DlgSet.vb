@@ -5,7 +5,7 @@ Imports System.Data.SqlClient
 ''' globals and AppSettings.
 ''' </summary>
 Public Class DlgSet
-    Private Sub DldSet_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub DlgSet_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Fills the boxes from the current globals, so the dialog opens with the values in use.
         txtWatchFolder.Text = strWatchFolder

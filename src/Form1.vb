@@ -565,7 +565,7 @@ SekkeiFin:
 
             Connection.Dispose()
             Dim stArrySection As String()
-            Dim shHLen As Short
+            Dim shTouhyoBasho As Short
             Dim shRowNo As Short
             Dim iCnt As Integer
             Dim shClumnNo, shIndex As Short
@@ -573,14 +573,14 @@ SekkeiFin:
             If stWork.Length > 0 Then
                 stArrySection = Split(stWork, vbCrLf)
                 For iCnt = 0 To UBound(stArrySection) - 1
-                    shHLen = stArrySection(iCnt)
+                    shTouhyoBasho = stArrySection(iCnt)
                     ' 列・行数を定義
-                    shRowNo = shHLen \ colMax
-                    shClumnNo = shHLen Mod colMax
+                    shRowNo = shTouhyoBasho \ colMax
+                    shClumnNo = shTouhyoBasho Mod colMax
                     If shClumnNo = 0 Then
                         shRowNo = shRowNo - 1
                     End If
-                    shIndex = shHLen - (shRowNo * colMax) - 1
+                    shIndex = shTouhyoBasho - (shRowNo * colMax) - 1
                     dgv投票所.Item(shIndex, shRowNo).Style.BackColor = Color.Green
                 Next
             End If
