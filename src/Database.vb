@@ -90,22 +90,19 @@ Public Class Database
     Private mMainMdbPathSetting As String = ""
 	Private mOperateState As DatabaseOperateState = DatabaseOperateState.Normal
 	Public Sub New()
-		Dim initialized As Boolean = False
 		Dim appConfigFile As String = String.Empty
-		If Not initialized Then
-			' Points the AppDomain at a fixed config file in the application folder, trying the
-			' first name and then the second. If neither exists, the default config stays in
-			' effect. ConfigurationManager caches what it has read, so this only takes effect if
-			' nothing in the process has read configuration before this constructor runs.
-			appConfigFile = My.Application.Info.DirectoryPath & "\Terabbit.exe.config"
+		' Points the AppDomain at a fixed config file in the application folder, trying the
+		' first name and then the second. If neither exists, the default config stays in
+		' effect. ConfigurationManager caches what it has read, so this only takes effect if
+		' nothing in the process has read configuration before this constructor runs.
+		appConfigFile = My.Application.Info.DirectoryPath & "\Terabbit.exe.config"
+		If Not System.IO.File.Exists(appConfigFile) Then
+			appConfigFile = My.Application.Info.DirectoryPath & "\TerabbitT.exe.config"
 			If Not System.IO.File.Exists(appConfigFile) Then
-				appConfigFile = My.Application.Info.DirectoryPath & "\TerabbitT.exe.config"
-				If Not System.IO.File.Exists(appConfigFile) Then
-					appConfigFile = String.Empty
-				End If
+				appConfigFile = String.Empty
 			End If
 		End If
-		If Not initialized And appConfigFile.Length > 0 Then
+		If appConfigFile.Length > 0 Then
 			System.AppDomain.CurrentDomain.SetData("APP_CONFIG_FILE", appConfigFile)
 		End If
 		mKind = DatabaseKind.None
@@ -613,7 +610,7 @@ Public Class Database
             Return Nothing
         End If
         Dim bolHasColumns As Boolean() = New Boolean(strColNames.Length - 1) {}
-        Dim index As Integer = Nothing
+        Dim index As Integer
         Dim ex As MessageDialogErrorException = Nothing
         Dim strSql As String = Nothing
         Dim tblHasColumn As DataTable = Nothing
@@ -724,7 +721,7 @@ Public Class Database
 		Dim strSql As String = "SELECT COUNT(*) FROM " & strTable
 		Dim bolIs As Boolean = False
 		Try
-			Dim tbl As System.Data.DataTable = GetDataTable(strSql)
+			GetDataTable(strSql)
 			' Any exception gives False, so a lost connection looks the same as a missing table.
 			bolIs = True
 		Catch

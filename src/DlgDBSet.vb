@@ -191,7 +191,7 @@ Public Class DlgDBSet
         If config.AppSettings.Settings("UsePortNo").Value.Length = 0 Then
             UsePortNo = 0
         Else
-            UsePortNo = CShort(CInt(config.AppSettings.Settings("UsePortNo").Value))
+            UsePortNo = CShort(config.AppSettings.Settings("UsePortNo").Value)
         End If
         If config.AppSettings.Settings("PortNo").Value.Length = 0 Then
             PortNo = "1433"
@@ -202,7 +202,7 @@ Public Class DlgDBSet
         If config.AppSettings.Settings("LogIn").Value.Length = 0 Then
             LoginMethod = 1
         Else
-            LoginMethod = CShort(CInt(config.AppSettings.Settings("LogIn").Value))
+            LoginMethod = CShort(config.AppSettings.Settings("LogIn").Value)
         End If
         UserID = config.AppSettings.Settings("UserID").Value
         Password = config.AppSettings.Settings("Password").Value

@@ -120,7 +120,7 @@ Public Class DlgSet
         Else
             ' Zero and negative values are rejected, and so are intervals whose milliseconds do not fit
             ' an Integer; only whole numbers from 1 to 35791 get through.
-            If CInt(sCheckStr) <= (0) OrElse CInt(sCheckStr) > Integer.MaxValue \ 60000 Then '数字として妥当かをチェック
+            If iCheckInt <= 0 OrElse iCheckInt > Integer.MaxValue \ 60000 Then '数字として妥当かをチェック
                 txtWatchInterval.Focus()
                 MessageBox.Show(Me, "更新間隔が不正です", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return
@@ -141,7 +141,7 @@ Public Class DlgSet
             MessageBox.Show(Me, "エラー判定回数が数字ではありません", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         Else
-            If CInt(sCheckStr) <= (0) Then '数字として妥当かをチェック
+            If iCheckInt <= 0 Then '数字として妥当かをチェック
                 txtErrJdgNum.Focus()
                 MessageBox.Show(Me, "エラー判定回数が不正です", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return

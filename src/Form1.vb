@@ -273,7 +273,7 @@ Public Class シンクロ君サーバ
             polls監視回数A(shIndex) += 1
         Next
         '共通投票所応答監視回数カウント
-        For shIndex = 1 To 2
+        For shIndex = 1 To consCommonPollsNum
             polls監視回数B(shIndex) += 1
         Next
         Dim thr受信監視 As New Thread(AddressOf Thread受信監視)
@@ -363,7 +363,6 @@ Public Class シンクロ君サーバ
                     '読めないcsvのzipは監視フォルダに残し、次回の監視で取り込む
                     Continue For
                 End If
-                stCsvItem = New Object(0) {}
                 stCsvItem = New Object(iMaxRecNum) {}
                 If iMaxRecNum <= 0 Then
                 Else
@@ -691,7 +690,6 @@ SekkeiFin:
             sr.Close()
 
             '更新フラグメモリ取得
-            ReDim intUpdateFlg(0)
             ReDim intUpdateFlg(iRowCount)
             For shIndex As Integer = 1 To UBound(intUpdateFlg)
                 intUpdateFlg(shIndex) = -1
@@ -879,9 +877,6 @@ SekkeiFin:
         Dim dt1 As DateTime = DateTime.Parse(pst変更日時)
         Dim dt2 As DateTime = DateTime.Parse(pst送信日時)
         Dim ret As Integer = DateTime.Compare(dt1, dt2)
-        If ret > 0 Then
-        Else
-        End If
         Return ret
     End Function
 
@@ -2127,7 +2122,7 @@ SekkeiFin:
         'csvファイル読込
         Dim stWork As String = "C:\期日前当日_監視\0320160710201702071010410.csv"
         iMaxRecNum = csv投票情報読込(stWork)
-        Dim stCsvItem As Object() = New Object(0) {}
+        Dim stCsvItem As Object()
 
         stCsvItem = New Object(iMaxRecNum) {}
         If iMaxRecNum <= 0 Then

@@ -223,7 +223,7 @@ Module ModuleMain
                 End Try
             Finally
                 If oStream IsNot Nothing Then
-                    CType(oStream, IDisposable).Dispose()
+                    oStream.Dispose()
                 End If
             End Try
         End If
