@@ -187,7 +187,7 @@ Public Class Database
         Select Case enmKind
             Case DatabaseKind.SqlServer
                 bolOnlySub = False
-                If intMainSub = 1 Then
+                If intMainSub = DB_SUB Then
                     bolOnlySub = (GetSettingSubServerDbKind() = DatabaseKind.MdbJet)
                 End If
                 If bolOnlySub Then
@@ -301,8 +301,8 @@ Public Class Database
     Public Function GetConnectionStringSql(Optional intMainSub As Integer = -1) As Data.SqlClient.SqlConnectionStringBuilder
         Dim settings As System.Configuration.ConnectionStringSettings = Nothing
         Dim keyName As String = KEY_CONNECT_SQL
-        ' Only 1 selects the "Sub" key. The default -1 and 0 both read the main key.
-        If intMainSub = 1 Then
+        ' Only DB_SUB selects the "Sub" key. The default -1 and DB_MAIN both read the main key.
+        If intMainSub = DB_SUB Then
             keyName = keyName & KEY_CONNECT_ADD_SUB '2次
         End If
         settings = System.Configuration.ConfigurationManager.ConnectionStrings(keyName)
@@ -913,7 +913,7 @@ Public Class Database
     Public Function GetSettingServerName() As String
         Dim intBackslashPos As Integer
         Dim retStr As String = ""
-        Dim s As String = GetConnectionStringSql(0).DataSource
+        Dim s As String = GetConnectionStringSql(DB_MAIN).DataSource
         ' The main data source with leading backslashes and any instance name dropped:
         ' "\\host\INST" gives "host".
         s = s.TrimStart("\"c)
