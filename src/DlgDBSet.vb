@@ -159,6 +159,9 @@ Public Class DlgDBSet
             config.ConnectionStrings.ConnectionStrings("ConnectSql").ConnectionString = ConnectString
             config.Save()
         End If
+        ' Under Mono a saved Configuration drops on its next Save the sections not changed since, so the
+        ' connection string would be lost by 動作設定's next save; a fresh one keeps it.
+        config = Configuration.ConfigurationManager.OpenMappedExeConfiguration(exeFileMap, Configuration.ConfigurationUserLevel.None)
         Me.DialogResult = DialogResult.OK
 
     End Sub

@@ -28,6 +28,11 @@ Public Class DialogTests
         Dim main As シンクロ君サーバ = Ready(started)
         Assert.Equal(1, OnUi(Function() main.dgv投票所.RowCount))
         Assert.Equal("standin", ReadConfig("Password"))
+        ' 動作設定's 登録 after DB設定's keeps the connection string that DB設定 saved.
+        Dim clicked As IAsyncResult = Begin(Sub() main.btn設定.PerformClick())
+        Dim settings As DlgSet = OpenForm(Of DlgSet)()
+        OnUi(Sub() settings.btn登録.PerformClick())
+        Finish(clicked)
         Assert.Contains("Password = standin", File.ReadAllText(Path.Combine(Folder, ConfigFile)))
         Assert.Equal("zip-pw", ZipPassword)
 
